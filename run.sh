@@ -18,7 +18,7 @@ started_pg=
 pg_ctlcluster "$pgversion" "$pgcluster" status >/dev/null || { pg_ctlcluster "$pgversion" "$pgcluster" start; started_pg=1; }
 sql() { runuser -u postgres -- psql -qtA -v ON_ERROR_STOP=1 "$@"; }
 [ -n "$(sql -c "SELECT 1 FROM pg_roles WHERE rolname = 'emr'")" ] || sql -c "CREATE ROLE emr LOGIN PASSWORD 'emr'"
-[ "$1" = test ] && sql -c "DROP DATABASE IF EXISTS emr"
+[ "${1:-}" = test ] && sql -c "DROP DATABASE IF EXISTS emr"
 if [ -z "$(sql -c "SELECT 1 FROM pg_database WHERE datname = 'emr'")" ]; then
     sql -c "CREATE DATABASE emr OWNER emr"
     PGPASSWORD=emr psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U emr -d emr -f src/App_Data/emr.sql
@@ -38,7 +38,7 @@ for _ in $(seq 120); do
     sleep 1
 done
 
-if [ "$1" = test ]; then
+if [ "${1:-}" = test ]; then
     dotnet test tests/EMRTemplate.Tests.vbproj -nologo
 else
     echo "Serving; open http://127.0.0.1:8080/EMRTemplate.aspx?Type=10&DoCode=D001 and sign in as D001 (Ctrl-C stops)"

@@ -70,8 +70,7 @@ Public Class Browser
 
     ''' <summary>The values of the fields whose id is given, in row order.</summary>
     Public Function Values(ByVal Id As String) As List(Of String)
-        Dim f As Dictionary(Of String, String) = Fields()
-        Return Names(Id).Select(Function(n) f(n)).ToList()
+        Return Fields().Where(Function(f) f.Key.EndsWith("$" & Id)).Select(Function(f) f.Value).ToList()
     End Function
 
     ''' <summary>The rows' item descriptions.</summary>
