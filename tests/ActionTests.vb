@@ -12,16 +12,17 @@ Public Class ActionTests
 
     ''' <summary>Fills the footer and posts its AddRow command.</summary>
     Private Shared Sub AddRow(ByVal b As Browser, ByVal Desc As String, ByVal ItemSerial As String, Optional ByVal Period As String = "", Optional ByVal PeriodType As String = "Days", Optional ByVal Text As String = "")
-        Dim foot As String = b.Names("txtFootDesc")(0)
-        b.Post(Change(foot, Desc, b.Names("txtFootItemSerial")(0), ItemSerial, b.Names("txtFootPeriod")(0), Period,
-                      b.Names("cmbPeriodType").Last(), PeriodType, b.Names("txtFootItemDesc")(0), Text), foot.Replace("txtFootDesc", "lnkAddRow"))
+        Dim foot As String = b.Names("txtFootDesc")(0).Replace("txtFootDesc", "")
+        b.Post(Change(foot & "txtFootDesc", Desc, foot & "txtFootItemSerial", ItemSerial, foot & "txtFootPeriod", Period,
+                      foot & "cmbPeriodType", PeriodType, foot & "txtFootItemDesc", Text), foot & "lnkAddRow")
     End Sub
 
     ''' <summary>Types the description, keyword, status and the rows' texts, and presses Save.</summary>
     Private Shared Sub Save(ByVal b As Browser, ByVal Desc As String, ByVal Keyword As String, ByVal Status As String, ByVal ParamArray Texts() As String)
         Dim c As Dictionary(Of String, String) = Change("txtDesc", Desc, "txtKeyword", Keyword, "cmbStatus", Status, "btSave", "Save")
+        Dim details As List(Of String) = b.Names("txtDetails")
         For i As Integer = 0 To Texts.Length - 1
-            c(b.Names("txtDetails")(i)) = Texts(i)
+            c(details(i)) = Texts(i)
         Next
         b.Post(c)
     End Sub
