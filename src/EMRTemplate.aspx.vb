@@ -99,7 +99,10 @@ Public Class EMR_EMRTemplate
             rptComplaintExam.DataBind()
             Return True
         Catch ex As Exception
-
+            Dim objgen As GenFunction
+            objgen = New GenFunction
+            objgen.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Error','Failed to Load Items.');", False)
             Return False
         End Try
 

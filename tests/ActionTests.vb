@@ -72,13 +72,13 @@ Public Class ActionTests
     Public Sub Save_StoresATemplate_ThatTheLookUpFinds()
         Dim b As Browser = Browser.SignedIn("D001", "EMRTemplate.aspx?Type=10&DoCode=D001")
         Dim word As String = NewWord()
-        Save(b, "Migraine", word, "Y", "Throbbing, one side", "")
+        Save(b, "Migraine", word, "Y", "Throbbing, doesn't ease", "")
         Assert.Equal("Info: Data saved successfully", b.Message())
         Assert.Contains("disabled", Browser.Attributes(System.Text.RegularExpressions.Regex.Match(b.Html, "<input[^>]*id=""txtDesc""[^>]*>").Value).Keys)
         Dim found As List(Of Dictionary(Of String, String)) = b.LookUp(word.ToLower(), "D001")
         Assert.Single(found)
         Assert.Equal("3", found(0)("ItemSlno"))
-        Assert.Equal("Throbbing, one side", found(0)("Desc"))
+        Assert.Equal("Throbbing, doesn't ease", found(0)("Desc"))
     End Sub
 
     <Fact>

@@ -19,9 +19,12 @@ Public Class OpenScreenTests
     End Sub
 
     <Fact>
-    Public Sub Complaints_WithoutFavourites_ListAllItems()
+    Public Sub Complaints_WithoutFavourites_ListAllItems_AndAFailedLoadIsShown()
         Dim b As Browser = Browser.SignedIn("D002", "EMRTemplate.aspx?Type=10&DoCode=D002")
         Assert.Equal({"Fever", "Cough", "Headache", "Past history"}, b.Items())
+        b.Open("EMRTemplate.aspx?Type=abc&DoCode=D002")
+        Assert.Empty(b.Items())
+        Assert.Equal("Error: Failed to Load Items.", b.Message())
     End Sub
 
     <Fact>

@@ -17,6 +17,7 @@ Namespace Cylaza.Sysatro.CAS.Core
 
         ''' <summary>
         ''' Stores each row under one template number: the rows' TemplateSlno, or the next free number when it is 0.
+        ''' The page hands the item text, and a keyword made from it, in as SQL literals, with single quotes doubled.
         ''' </summary>
         Public Function SaveEMRTemplate(ByVal Templates As List(Of EMRTemplateDto)) As Boolean
             Try
@@ -27,7 +28,7 @@ Namespace Cylaza.Sysatro.CAS.Core
                     End If
                     For Each t As EMRTemplateDto In Templates
                         DBHelper.Command(con, "INSERT INTO EMR_TEMPLATE (TMN_SLNO, TMC_TYPE, TMC_DESC, TMC_MAINDESC, TMC_KEYWORD, TMC_DOCODE, TMC_STATUS) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
-                                         Slno, t.TemplateType, t.TemplateDescription, t.TemplateMainDesc, t.TemplateKeyWord, t.TemplateDoCode, t.TemplateStatus).ExecuteNonQuery()
+                                         Slno, t.TemplateType, t.TemplateDescription.Replace("''", "'"), t.TemplateMainDesc, t.TemplateKeyWord.Replace("''", "'"), t.TemplateDoCode, t.TemplateStatus).ExecuteNonQuery()
                     Next
                     tran.Commit()
                 End Using
