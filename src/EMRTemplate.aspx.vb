@@ -116,7 +116,6 @@ Public Class EMR_EMRTemplate
         Dim dr As DataRow
         Dim dtLastData As DataTable = New DataTable()
         Dim dtData As DataTable = New DataTable()
-        Dim dtItems As DataTable = New DataTable()
         Dim LastCompItem As Integer = 0
         Dim optCtrl As OpConsultDto = New OpConsultDto
         Dim optCtrlBll As OpConsultBLL = New OpConsultBLL
@@ -226,7 +225,6 @@ Public Class EMR_EMRTemplate
     End Function
     Private Function LoadRepeater() As Boolean
         Dim dtSearch As DataTable = New DataTable()
-        Dim IsNewRowEmpty As Boolean = False
 
 
         Dim strRepKey As String = ""
@@ -518,7 +516,6 @@ EndAdd:
     Private Function Save() As Boolean
         Try
             Dim lsttemplate As List(Of EMRTemplateDto)
-            Dim fn As GenFunction
             Dim bll As EMRItemBLL
             Dim row As Integer
             Dim frm As EMRTemplateDto
@@ -526,7 +523,6 @@ EndAdd:
             Try
                 lsttemplate = New List(Of EMRTemplateDto)
                 bll = New EMRItemBLL
-                fn = New GenFunction
 
 
                 If txtDesc.Value.Trim = "" Then
