@@ -601,17 +601,17 @@ EndAdd:
         Dim dt As DataTable = New DataTable()
         Dim dr As DataRow
         Dim bll As EMRItemBLL = New EMRItemBLL()
-        Dim dcName As Generic.Dictionary(Of String, String)
+        Dim dcTemplate As Generic.Dictionary(Of String, String)
         Try
             dt = bll.LoadEmrTemplate(ItemWord, "Master", docode)
 
             If dt.Rows.Count > 0 Then
                 For Each dr In dt.Rows
-                    dcName = New Dictionary(Of String, String)
-                    dcName.Add("ItemSlno", dr("TMC_TYPE").ToString())
-                    dcName.Add("Desc", dr("TMC_DESC").ToString())
-                    dcName.Add("Slno", dr("TMN_SLNO"))
-                    Details.Add(dcName)
+                    dcTemplate = New Dictionary(Of String, String)
+                    dcTemplate.Add("ItemSlno", dr("TMC_TYPE").ToString())
+                    dcTemplate.Add("Desc", dr("TMC_DESC").ToString())
+                    dcTemplate.Add("Slno", dr("TMN_SLNO"))
+                    Details.Add(dcTemplate)
                 Next
             End If
 
