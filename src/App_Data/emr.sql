@@ -30,11 +30,10 @@ CREATE TABLE EMR_TEMPLATE (
     TMC_STATUS char(1) NOT NULL
 );
 
--- Consultations, what was entered in them, past history and doctor settings.
+-- Consultations, what was entered in them and past history.
 CREATE TABLE EMR_OPCONSULT (OPN_KEY serial PRIMARY KEY, OPC_VISITNO varchar(20), OPC_PTNO varchar(20), OPC_DOCODE varchar(10));
 CREATE TABLE EMR_CONSULTDATA (ECN_OPNKEY integer, ECN_ITEMSLNO integer, ECC_PERIOD varchar(10), ECN_PERIODTYPE integer, ECC_REMARKS text);
 CREATE TABLE EMR_PASTHISTORY (PHC_PTNO varchar(20), PHC_VISITNO varchar(20), PHC_PASTHISTORY text);
-CREATE TABLE EMR_DOCTORSETTINGS (DSC_DOCODE varchar(10));
 
 INSERT INTO EMR_ITEMS (EDN_SLNO, EDN_TYPE, EDC_DESC, EDC_CONTROLTYPE, EDC_CONTROLDATA, EDC_REPKEY) VALUES
     (1, 10, 'Fever', 'TEXTBOX', '', NULL),

@@ -4,8 +4,10 @@ Namespace Cylaza.Sysatro.CAS.Core
 
     Public Class SettingsBLL
 
+        ''' <summary>
+        ''' The screen reads no doctor setting, so the settings carry none.
+        ''' </summary>
         Public Function GetDoctorSettings(ByVal DoCode As String) As DoctorSettingsDto
-            DBHelper.GetDataTable("SELECT * FROM EMR_DOCTORSETTINGS WHERE DSC_DOCODE = @p0", DoCode)
             Return New DoctorSettingsDto
         End Function
 
